@@ -320,7 +320,7 @@ Public Class hList
         End If
         For Counter1 = 0 To PropertyNames.Count - 1
             StringBuilder.Append(PropertyNames(Counter1))
-            If Counter1 < PropertyNames.Count - 1 Then
+            If Counter1 < PropertyNames.Count - 1 OrElse FieldNames.Count > 0 Then
                 StringBuilder.Append(Separator)
             End If
         Next
