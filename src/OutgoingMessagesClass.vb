@@ -181,6 +181,7 @@ Public Class OutgoingMessagesClass
       ' If muting.
       Dim Message As New MessageClass With {
         .Type = MessageType,
+        .EventLogEntryType = EventLogEntryType,
         .Subject = Subject,
         .Body = Body
       }
