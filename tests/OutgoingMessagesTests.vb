@@ -140,13 +140,15 @@ Public Class OutgoingMessagesTests
 
     <Fact>
     Public Sub QueueReturnsItsReasons()
-        Dim Unconfigured As New OutgoingMessagesClass(NewFolder())
+        Dim Folder = NewFolder()
+        Dim Unconfigured As New OutgoingMessagesClass(Folder)
+        File.WriteAllText(Path.Combine(Folder, "AdminLog", "2020-01-01.log"), "old")
         Assert.Equal("No SMTPServerName.", Unconfigured.Queue(MessageTypeEnum.Alert, "", "", "s", "b"))
         Assert.Equal("", Unconfigured.Queue(MessageTypeEnum.OnlyLogFile, "", "", "Only file", "b"))
+        Assert.Equal({DateTime.UtcNow.ToString("yyyy-MM-dd"), "2020-01-01"}, Unconfigured.AdminLogList())
         Assert.Contains("Only file", Unconfigured.AdminLog(Unconfigured.AdminLogList()(0)))
-        Dim Empty = Settings()
-        Empty.eMailAdmins = "" : Empty.eMailAlerts = "" : Empty.eMailReports = ""
-        Dim NoGroups As New OutgoingMessagesClass(NewFolder(), Empty)
+        Dim NoGroups As New OutgoingMessagesClass(NewFolder())
+        NoGroups.SetSettings("127.0.0.1", Smtp.Port, CType(Nothing, String()), Nothing, Nothing, "sender@example.com", 10, 100, 300, True, False)
         Assert.Equal("No eMailAdmins.", NoGroups.Queue(MessageTypeEnum.Administrative, "", "", "s", "b"))
         Assert.Equal("No eMailAlerts.", NoGroups.Queue(MessageTypeEnum.Alert, "", "", "s", "b"))
         Assert.Equal("No eMailReports.", NoGroups.Queue(MessageTypeEnum.Report, "", "", "s", "b"))
