@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' Makes the certificate and starts the InMobile stand-in from stubs/InMobile on a free loopback
 ''' port; collects the SMS lines it writes.
@@ -28,15 +26,12 @@ Public Class InMobileGateway
 
     ''' <summary>Waits for Count output lines that contain Text, and returns them split by tab.</summary>
     Public Function WaitFor(Text As String, Count As Integer) As List(Of String())
-        Dim Until = DateTime.UtcNow.AddSeconds(20)
-        Do
-            SyncLock Lines
-                Dim Found = Lines.Where(Function(L) L.Contains(Text)).Select(Function(L) L.Split(CChar(vbTab))).ToList
-                If Found.Count >= Count Then Return Found
-            End SyncLock
-            If DateTime.UtcNow > Until Then Throw New TimeoutException("Gateway did not write " & Text)
-            Thread.Sleep(100)
-        Loop
+        Return SmtpServer.Poll(Function()
+                                   SyncLock Lines
+                                       Dim Found = Lines.Where(Function(L) L.Contains(Text)).Select(Function(L) L.Split(CChar(vbTab))).ToList
+                                       Return If(Found.Count >= Count, Found, Nothing)
+                                   End SyncLock
+                               End Function, "Gateway did not write " & Text, 20)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

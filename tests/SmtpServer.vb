@@ -44,12 +44,17 @@ Public Class SmtpServer
     End Function
 
     Public Function WaitFor(Subject As String, Optional Seconds As Integer = 15) As Mail
+        Return Poll(Function() Mails(Subject).FirstOrDefault, "No mail with " & Subject, Seconds)
+    End Function
+
+    ''' <summary>Calls Probe until it returns something, for at most Seconds.</summary>
+    Public Shared Function Poll(Of T As Class)(Probe As Func(Of T), Failure As String, Seconds As Integer) As T
         Dim Until = DateTime.UtcNow.AddSeconds(Seconds)
         Do
-            Dim Found = Mails(Subject)
-            If Found.Count > 0 Then Return Found(0)
-            If DateTime.UtcNow > Until Then Throw New TimeoutException("No mail with " & Subject)
-            Thread.Sleep(200)
+            Dim Found = Probe()
+            If Found IsNot Nothing Then Return Found
+            If DateTime.UtcNow > Until Then Throw New TimeoutException(Failure)
+            Thread.Sleep(100)
         Loop
     End Function
 

@@ -68,11 +68,7 @@ Public Class SpeechTests
         Speech.Stop()
         Speech.SpeechSynthesizerReset(PathName:=Spoken)
         Speech.SpeakAsyncSSML("<speak>Hello <break time=""1s""/> again</speak>")
-        Dim Until = DateTime.UtcNow.AddSeconds(20)
-        While Not File.Exists(Spoken) AndAlso DateTime.UtcNow < Until
-            Thread.Sleep(100)
-        End While
-        Assert.True(File.Exists(Spoken))
+        SmtpServer.Poll(Function() If(File.Exists(Spoken), Spoken, Nothing), "No speech in " & Spoken, 20)
         Thread.Sleep(1500)
         Assert.False(File.Exists(Stopped))
     End Sub
