@@ -9,6 +9,7 @@ Public Class hCrypt
 
     Private Const KeyLength As Integer = 32
     Private Const IVLength As Integer = 16
+    Private Const MacLength As Integer = 32
 
     ''' <summary>
     ''' Returns Base64 of IV, cipher text and HMAC-SHA256 over both.
@@ -39,7 +40,6 @@ Public Class hCrypt
         Dim CryptKey() As Byte = Nothing, MacKey() As Byte = Nothing
         DeriveKeys(Password, Salt, Iterations, CryptKey, MacKey)
         Dim All() As Byte = Convert.FromBase64String(Text)
-        Dim MacLength As Integer = 32
         If All.Length < IVLength + MacLength Then Throw New CryptographicException("Encrypted text too short.")
         Dim Data() As Byte = All.Take(All.Length - MacLength).ToArray
         Using HMAC As New HMACSHA256(MacKey)
