@@ -441,6 +441,10 @@ Public Class OutgoingMessagesClass
 
         If Recipient <> String.Empty Then Message.Recipient = Recipient
         If Sender <> String.Empty Then Message.Sender = Sender
+        ' Direct mail is sent to and from these addresses, so one that MailAddress refuses is
+        ' returned as the reason here instead of stopping every later send.
+        If Type = MessageTypeEnum.Direct AndAlso Message.Recipient IsNot Nothing Then Dim Checked As New MailAddress(Message.Recipient)
+        If Type = MessageTypeEnum.Direct AndAlso Message.Sender IsNot Nothing Then Dim Checked As New MailAddress(Message.Sender)
         Message.Subject = Subject
         Message.Body = Body
         If AsOneZIP OrElse ActiveSettings.ZipAttachments Then Message.Attachments = AttachmentsToOneZIPAttachment(Attachments) Else Message.Attachments = Attachments
@@ -570,8 +574,7 @@ Public Class OutgoingMessagesClass
   ''' </summary>
   Private Function BufferFileName(TimeStamp As Date) As String
     Static Counter As Long = -1
-    Counter += 1
-    Return TimeStamp.ToString("yyyy\-MM\-dd\_HH\-mm\-ss") & "_" & Counter.ToString
+    Return TimeStamp.ToString("yyyy\-MM\-dd\_HH\-mm\-ss") & "_" & Interlocked.Increment(Counter).ToString
   End Function
 #End Region
 #Region "Mail pending"
@@ -625,7 +628,9 @@ Public Class OutgoingMessagesClass
       Directory.CreateDirectory(eMailBufferFolder)
       For Each DirectoryInfo In New DirectoryInfo(eMailBufferFolder).GetDirectories("*.*", SearchOption.AllDirectories)
         If ActiveSettings.SendDirectImmediately AndAlso DirectoryInfo.Name.StartsWith(DirectFolderPrefix) Then
-          If SendeMails(DirectoryInfo.GetFiles("*.mail", SearchOption.AllDirectories)) Then
+          ' A sent batch leaves no marker here, so a recent one is a back-off and the folder waits.
+          If LastSent(DirectoryInfo) >= UtcNow - TimeSpan.FromSeconds(ActiveSettings.TimeBetweenEMails_s) OrElse
+             SendeMails(DirectoryInfo.GetFiles("*.mail", SearchOption.AllDirectories)) Then
             Continue For
           Else
             Exit Sub
@@ -823,7 +828,7 @@ Public Class OutgoingMessagesClass
         Log(MessageTypeEnum.OnlyLogFile, "SendeMails, read message from disk.", ex.Message, Diagnostics.EventLogEntryType.Error)
         Try
           ' Renamed files no longer match "*.mail", so an unreadable message is not retried.
-          F.MoveTo(F.FullName & ".error")
+          File.Move(F.FullName, F.FullName & ".error")
         Catch ex2 As Exception
           Log(MessageTypeEnum.OnlyLogFile, "SendeMails, read message from disk, rename error.", ex2.Message, Diagnostics.EventLogEntryType.Error)
         End Try
@@ -947,8 +952,8 @@ Public Class OutgoingMessagesClass
           SmtpMailClient.Send(MailMessage)
         End Using
         ' The mark is written before the files are deleted, so the next send to this group waits
-        ' TimeBetweenEMails_s.
-        SetLastSent(Folder, 0)
+        ' TimeBetweenEMails_s. Direct mail sent immediately gets none and goes at once.
+        If Not (Direct AndAlso ActiveSettings.SendDirectImmediately) Then SetLastSent(Folder, 0)
         For Each F As FileInfo In Files
           F.Delete()
         Next

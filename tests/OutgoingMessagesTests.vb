@@ -136,6 +136,17 @@ Public Class OutgoingMessagesTests
         Messages.Flush()
         Assert.Single(Directory.GetFiles(Path.Combine(Folder, "eMailBuffer", "Alert"), "*.mail"))
         Assert.Contains("|Error|" & vbTab & "SendeMails. Waiting 100s.", Messages.AdminLog(Messages.AdminLogList()(0)))
+
+        ' Direct mail sent by the timer honours its back-off too, and is not retried every tick.
+        Dim DirectFolder = NewFolder()
+        Dim Direct As New OutgoingMessagesClass(DirectFolder, Settings(SmtpServer.FreePort))
+        Direct.Queue(MessageTypeEnum.Direct, "boss@example.com", "", Subject, "")
+        Dim Waits = Function() Directory.GetFiles(Path.Combine(DirectFolder, "AdminLog")).Sum(
+            Function(F) File.ReadAllText(F).Split({"Waiting 100s."}, StringSplitOptions.None).Length - 1)
+        SmtpServer.Poll(Function() If(Waits() > 0, "", Nothing), "No failed direct send", 10)
+        Thread.Sleep(4000)
+        Assert.Equal(1, Waits())
+        Assert.Single(Directory.GetFiles(Path.Combine(DirectFolder, "eMailBuffer"), "*.mail", SearchOption.AllDirectories))
     End Sub
 
     <Fact>
@@ -152,6 +163,9 @@ Public Class OutgoingMessagesTests
         Assert.Equal("No eMailAdmins.", NoGroups.Queue(MessageTypeEnum.Administrative, "", "", "s", "b"))
         Assert.Equal("No eMailAlerts.", NoGroups.Queue(MessageTypeEnum.Alert, "", "", "s", "b"))
         Assert.Equal("No eMailReports.", NoGroups.Queue(MessageTypeEnum.Report, "", "", "s", "b"))
+        Assert.NotEqual("", NoGroups.Queue(MessageTypeEnum.Direct, "no address", "", "s", "b"))
+        Assert.NotEqual("", NoGroups.Queue(MessageTypeEnum.Direct, "boss@example.com", "no sender", "s", "b"))
+        Assert.Empty(Directory.GetFiles(NoGroups.eMailBufferFolder, "*.mail", SearchOption.AllDirectories))
     End Sub
 
     <Fact>
