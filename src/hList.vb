@@ -438,13 +438,16 @@ Public Class hList
                         Table(Counter1).Add(hString.AtMostStart(
                             TSVSafe(Values(Counter1).ToString, ""), MaxFieldSize, "…"))
                     Else
+                        ' A list fills one cell, with its items joined by SubValueSeparator.
+                        Dim Cell As String = String.Empty
                         For Index As Integer = 0 To Values(Counter1).Count - 1
-                            Table(Counter1).Add(hString.AtMostStart(
-                                TSVSafe(Values(Counter1)(Index).ToString, Separator), MaxFieldSize, "…"))
+                            Cell &= hString.AtMostStart(
+                                TSVSafe(Values(Counter1)(Index).ToString, Separator), MaxFieldSize, "…")
                             If Index < Values(Counter1).Count - 1 Then
-                                Table(Counter1).Add(SubValueSeparator)
+                                Cell &= SubValueSeparator
                             End If
                         Next
+                        Table(Counter1).Add(Cell)
                     End If
                 End If
             Next
@@ -466,6 +469,9 @@ Public Class hList
                 End If
             Next
         Next
+        If Table.Count = 0 Then
+            Return String.Empty
+        End If
         Dim StringBuilder As New System.Text.StringBuilder(65535)
         ' The line count comes from the first column. Lines are joined with CrLf, with no line
         ' break after the last one.

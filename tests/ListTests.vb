@@ -95,6 +95,10 @@ Public Class ListTests
                      hList.ListToFixedWidth(Rows, True, True, {"Tags"}, 0, "|", ",", " "c, False))
         Assert.Equal("Name     " & vbCrLf & "Ale…     " & vbCrLf & "[Nothing]",
                      hList.ListToFixedWidth(Rows, True, False, Nothing, 4, "|", ",", vbNullChar, True))
+        Dim Tagged As New List(Of Object) From {
+            New Row With {.Name = "a", .Tags = New List(Of String) From {"p", "q"}}, New Row With {.Name = "b", .Tags = New List(Of String)}}
+        Assert.Equal("Name|Tags" & vbCrLf & "a   |p,q " & vbCrLf & "b   |    ",
+                     hList.ListToFixedWidth(Tagged, True, True, {"Count"}, 0, "|", ",", " "c, True))
     End Sub
 
 End Class
