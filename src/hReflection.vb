@@ -218,6 +218,7 @@ Public Class hReflection
 
       For Index = 0 To Props.Length - 1
         Prop = Props(Index)
+        If Prop.GetIndexParameters.Length > 0 Then Continue For ' An indexer, such as a list's Item, has no single value.
         If Prop.GetValue([Object]) Is Nothing Then
           StringBuilder.Append(Prop.Name)
           StringBuilder.Append(": ")
@@ -325,7 +326,7 @@ Public Class hReflection
 
   End Function
 
-  ''' <summary> Trims all string properties and fields, sets Nothing to String.Empty if NothingToEmpty </summary>
+  ''' <summary> Trims all writable string properties and fields, sets Nothing to String.Empty if NothingToEmpty </summary>
   Public Shared Sub TrimFieldsAndProperties(ByRef [Object] As Object, NothingToEmpty As Boolean)
 
     Dim Fields() As FieldInfo = [Object].GetType.GetFields
@@ -335,7 +336,7 @@ Public Class hReflection
 
     For FieldIndex = 0 To Fields.Length - 1
       Field = Fields(FieldIndex)
-      If Field.FieldType.Equals(GetType(String)) Then
+      If Field.FieldType.Equals(GetType(String)) AndAlso Not Field.IsLiteral Then
         FieldValue = CStr(Field.GetValue([Object]))
         If FieldValue Is Nothing Then
           If NothingToEmpty Then Field.SetValue([Object], String.Empty)
@@ -352,7 +353,7 @@ Public Class hReflection
 
     For PropIndex = 0 To Props.Length - 1
       Prop = Props(PropIndex)
-      If Prop.PropertyType.Equals(GetType(String)) Then
+      If Prop.PropertyType.Equals(GetType(String)) AndAlso Prop.CanWrite Then
         PropValue = CStr(Prop.GetValue([Object]))
         If PropValue Is Nothing Then
           If NothingToEmpty Then Prop.SetValue([Object], String.Empty)

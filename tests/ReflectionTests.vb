@@ -12,6 +12,13 @@ Public Class ReflectionTests
         Public Property Size As Integer = 3
     End Class
 
+    Public Class Fixed
+        Public Const Kind As String = " k "
+        Public Note As String = " n "
+        Public ReadOnly Property Shown As String = " s "
+        Public Property Title As String = " t "
+    End Class
+
     <Fact>
     Public Sub NamesValuesAndSearch()
         Dim Item As New Sample
@@ -53,6 +60,9 @@ Public Class ReflectionTests
         Assert.Null(Item.Missing)
         hReflection.TrimFieldsAndProperties(Item, True)
         Assert.Equal(String.Empty, Item.Missing)
+        Dim WithFixed As Object = New Fixed
+        hReflection.TrimFieldsAndProperties(WithFixed, True)
+        Assert.Equal({"n", " s ", "t"}, {WithFixed.Note, WithFixed.Shown, WithFixed.Title})
     End Sub
 
 End Class
