@@ -355,7 +355,7 @@ Public Class hSerialization
           While XmlReader.Read
 
             If XmlReader.NodeType = XmlNodeType.EndElement Then
-              If XmlReader.Name = RootName Then
+              If XmlReader.Name = RootName AndAlso XmlReader.Depth = 0 Then
                 XmlWriter.WriteEndElement()
                 Exit While
               End If
