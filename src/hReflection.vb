@@ -24,9 +24,9 @@ Public Class hReflection
 
     Dim Props() As PropertyInfo = [Object].GetType.GetProperties
 
-    For Each Property_ In Props
+    For Each Prop In Props
 
-      Dim PropertyValue As Object = Property_.GetValue([Object])
+      Dim PropertyValue As Object = Prop.GetValue([Object])
 
       If PropertyValue Is Nothing = False Then
         If PropertyValue.ToString = Value Then Return True
@@ -66,10 +66,10 @@ Public Class hReflection
 
   Public Shared Function GetPublicFieldName([Object] As Type, FieldName As String) As String
 
-    Dim Props() As FieldInfo = [Object].GetFields
+    Dim Fields() As FieldInfo = [Object].GetFields
 
-    For Each Prop In Props
-      If String.Compare(Prop.Name, FieldName, True) = 0 Then Return Prop.Name
+    For Each Field In Fields
+      If String.Compare(Field.Name, FieldName, True) = 0 Then Return Field.Name
     Next
 
     Return String.Empty
