@@ -115,8 +115,8 @@ Public Class hSerialization
     Using MemoryStream As New IO.MemoryStream(XMLRawBytes.Length)
       MemoryStream.Write(XMLRawBytes, 0, XMLRawBytes.Length)
       MemoryStream.Position = 0 ' reset in case
-      Dim XmlSerializer1 As New System.Xml.Serialization.XmlSerializer([Object].GetType)
-      [Object] = XmlSerializer1.Deserialize(MemoryStream)
+      Dim XmlSerializer As New System.Xml.Serialization.XmlSerializer([Object].GetType)
+      [Object] = XmlSerializer.Deserialize(MemoryStream)
     End Using
 
   End Sub
@@ -210,7 +210,7 @@ Public Class hSerialization
       Dim XmlSerializer As New System.Xml.Serialization.XmlSerializer(Input.GetType)
       XmlSerializer.Serialize(MemoryStream, Input)
       MemoryStream.Position = 0
-      Return DirectCast(XmlSerializer.Deserialize(MemoryStream), Object)
+      Return XmlSerializer.Deserialize(MemoryStream)
     End Using
   End Function
 
@@ -222,7 +222,7 @@ Public Class hSerialization
       Dim BinaryFormatter As New BinaryFormatter
       BinaryFormatter.Serialize(MemoryStream, Input)
       MemoryStream.Position = 0 ' reset to 0 to beginning of stream.
-      Return DirectCast(BinaryFormatter.Deserialize(MemoryStream), Object)
+      Return BinaryFormatter.Deserialize(MemoryStream)
     End Using
   End Function
 
@@ -336,7 +336,7 @@ Public Class hSerialization
 
     Dim StringBuilder As New StringBuilder(Input.Length * 2)
 
-    Using XmlWriter As XmlWriter = XmlWriter.Create(StringBuilder, SharedBatteryGUI.hSerialization.GetXMLSettings(True))
+    Using XmlWriter As XmlWriter = XmlWriter.Create(StringBuilder, GetXMLSettings(True))
       Using StringReader As New StringReader(Input)
         Using XmlReader As XmlReader = XmlReader.Create(StringReader)
 
@@ -388,7 +388,7 @@ Public Class hSerialization
         .ConformanceLevel = ConformanceLevel.Auto,
         .Encoding = Encoding.UTF8,
         .Indent = HumanReadable,
-        .NewLineChars = Chr(13) & Chr(10),
+        .NewLineChars = vbCrLf,
         .NewLineHandling = NewLineHandling.Replace,
         .NewLineOnAttributes = HumanReadable,
         .OmitXmlDeclaration = False
