@@ -189,7 +189,7 @@ Public Class OutgoingMessagesClass
       ' Only the second sighting carries the mute note. The event log entry below gets the text
       ' without it.
       If SeenBeforeValue = SeenBeforeEnum.Second Then Message.Body = Message.Body & vbCrLf & " (This message will be muted for " & ActiveSettings.MuteAlarmFor_s.ToString & "s)"
-      If SeenBeforeValue = SeenBeforeEnum.First OrElse SeenBeforeValue = SeenBeforeEnum.Second Then      ' Do not send same if send in last MuteAlerthFor_ms.
+      If SeenBeforeValue = SeenBeforeEnum.First OrElse SeenBeforeValue = SeenBeforeEnum.Second Then      ' Do not send same if send in last MuteAlarmFor_s.
         Queue(Message.Type, String.Empty, String.Empty, Message.Subject, Message.Body, EventLogEntryType, EventID)
         ToEventLog(Subject & vbCrLf & Body, EventLogEntryType, EventID)
       End If
@@ -461,7 +461,7 @@ Public Class OutgoingMessagesClass
         Using FS As New FileStream(FN, FileMode.Create, FileAccess.ReadWrite)
           XS.Serialize(FS, Message)
         End Using
-        File.Move(FN, FN & ".mail")
+        File.Move(FN, FN & MessageClass.FileEnd)
       Catch ex As Exception
         Log(MessageTypeEnum.OnlyLogFile, "Error queing message.", ex.ToString, eventlogentrytype:=EventLogEntryType.Error)
         Return ex.Message
@@ -630,7 +630,7 @@ Public Class OutgoingMessagesClass
         If ActiveSettings.SendDirectImmediately AndAlso DirectoryInfo.Name.StartsWith(DirectFolderPrefix) Then
           ' A sent batch leaves no marker here, so a recent one is a back-off and the folder waits.
           If LastSent(DirectoryInfo) >= UtcNow - TimeSpan.FromSeconds(ActiveSettings.TimeBetweenEMails_s) OrElse
-             SendeMails(DirectoryInfo.GetFiles("*.mail", SearchOption.AllDirectories)) Then
+             SendeMails(DirectoryInfo.GetFiles("*" & MessageClass.FileEnd, SearchOption.AllDirectories)) Then
             Continue For
           Else
             Exit Sub
@@ -641,7 +641,7 @@ Public Class OutgoingMessagesClass
         ' failed send ends this pass, leaving later folders for the next tick.
         If LastSent(DirectoryInfo) < UtcNow - TimeSpan.FromSeconds(ActiveSettings.TimeBetweenEMails_s) AndAlso
            FirstReceived(DirectoryInfo) < UtcNow - TimeSpan.FromSeconds(ActiveSettings.TimeToDelayFirstEMail_s) AndAlso
-           SendeMails(DirectoryInfo.GetFiles("*.mail", SearchOption.AllDirectories)) = False Then Exit Sub
+           SendeMails(DirectoryInfo.GetFiles("*" & MessageClass.FileEnd, SearchOption.AllDirectories)) = False Then Exit Sub
       Next
     Catch ex As Exception
       Log(MessageTypeEnum.OnlyLogFile, "SendPendingMessages", ex.ToString, eventlogentrytype:=EventLogEntryType.Error)
@@ -745,7 +745,7 @@ Public Class OutgoingMessagesClass
       Dim FN As String = Folder.FullName.TrimEnd("\"c) & "\" & FileNameFirstReceived
       Try
         ' Only set once, else messages would never send.
-        If File.Exists(FN) AndAlso Folder.GetFiles("*.mail", SearchOption.TopDirectoryOnly).Length > 0 Then Exit Sub
+        If File.Exists(FN) AndAlso Folder.GetFiles("*" & MessageClass.FileEnd, SearchOption.TopDirectoryOnly).Length > 0 Then Exit Sub
         File.Delete(FN)
         Static Serializer As New XmlSerializer(GetType(Date))
         Using FS As New FileStream(FN, FileMode.Create, FileAccess.ReadWrite)
@@ -1011,7 +1011,7 @@ Public Class OutgoingMessagesClass
       Using FS As New FileStream(FN, FileMode.Create, FileAccess.ReadWrite)
         Serializer.Serialize(FS, SMS)
       End Using
-      File.Move(FN, FN & ".SMS")
+      File.Move(FN, FN & SMSClass.FileEnd)
       Return String.Empty
     Catch ex As Exception
       Log(MessageTypeEnum.OnlyLogFile, "QueueSMS.", ex.Message, eventlogentrytype:=EventLogEntryType.Error)
@@ -1035,7 +1035,7 @@ Public Class OutgoingMessagesClass
     Try
       Directory.CreateDirectory(SMSBufferFolder)
 
-      For Each FI In New DirectoryInfo(SMSBufferFolder).GetFiles("*.SMS", SearchOption.TopDirectoryOnly)
+      For Each FI In New DirectoryInfo(SMSBufferFolder).GetFiles("*" & SMSClass.FileEnd, SearchOption.TopDirectoryOnly)
         Static Serializer As New XmlSerializer(GetType(SMSClass))
         Try
           Dim SMS As New SMSClass
@@ -1151,7 +1151,6 @@ Public Class OutgoingMessagesClass
         End If
         Return Result
       Catch ex As Exception
-        Static LastError As Date = UtcNow - TimeSpan.FromHours(2)
         Log(MessageTypeEnum.Administrative, "SMSCount.", ex.ToString, eventlogentrytype:=EventLogEntryType.Error)
         Return -1
       End Try
