@@ -454,18 +454,18 @@ Public Class hList
         Next
         ' Each entry here is a column. Its cells are padded to the widest one. Example: "Id",
         ' "7" and "123" become "Id ", "7  " and "123" when left-aligned.
-        For Each Row In Table
+        For Each Column In Table
             Dim MaxLength As Integer = 0
-            For Each Item In Row
+            For Each Item In Column
                 If Item.Length > MaxLength Then
                     MaxLength = Item.Length
                 End If
             Next
-            For Counter1 = 0 To Row.Count - 1
+            For Counter1 = 0 To Column.Count - 1
                 If LeftAlign Then
-                    Row(Counter1) = Row(Counter1).PadRight(MaxLength, PadChar)
+                    Column(Counter1) = Column(Counter1).PadRight(MaxLength, PadChar)
                 Else
-                    Row(Counter1) = Row(Counter1).PadLeft(MaxLength, PadChar)
+                    Column(Counter1) = Column(Counter1).PadLeft(MaxLength, PadChar)
                 End If
             Next
         Next
