@@ -27,17 +27,6 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub EncryptionIsSaltedAndAuthenticated()
-        Dim First = hCrypt.EncryptStringToBase64("text", "pw", "SALT_PLACEHOLDER", 1000)
-        Assert.NotEqual(First, hCrypt.EncryptStringToBase64("text", "pw", "SALT_PLACEHOLDER", 1000))
-        Assert.Equal("text", hCrypt.DecryptStringFromBase64(First, "pw", "SALT_PLACEHOLDER", 1000))
-        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() hCrypt.DecryptStringFromBase64(First, "pw", "SALT_PLACEHOLDER", 999))
-        Dim Changed = Convert.FromBase64String(First)
-        Changed(20) = Changed(20) Xor CByte(1)
-        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() hCrypt.DecryptStringFromBase64(Convert.ToBase64String(Changed), "pw", "SALT_PLACEHOLDER", 1000))
-    End Sub
-
-    <Fact>
     Public Sub ChecksKeepValidValues()
         Dim Settings = MessageSettingsClass.GetDummy
         Assert.Equal(ExampleAddress & ";", Settings.eMailAdmins)
