@@ -3,13 +3,11 @@
 Namespace System.Speech.AudioFormat
 
     Public Enum AudioBitsPerSample
-        Eight = 8
         Sixteen = 16
     End Enum
 
     Public Enum AudioChannel
         Mono = 1
-        Stereo = 2
     End Enum
 
     Public Class SpeechAudioFormatInfo

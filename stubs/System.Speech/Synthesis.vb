@@ -14,15 +14,10 @@ Namespace System.Speech.Synthesis
         NotSet
         Male
         Female
-        Neutral
     End Enum
 
     Public Enum VoiceAge
         NotSet
-        Child
-        Teen
-        Adult
-        Senior
     End Enum
 
     Public Class VoiceInfo
@@ -167,20 +162,22 @@ Namespace System.Speech.Synthesis
                     Run(Arguments.Concat({"--", Text}))
                     Return
                 End If
-                Dim Spoken = Path.GetTempFileName, Converted = Path.GetTempFileName & ".wav"
+                Dim Spoken = Path.GetTempFileName, Converted = Spoken & ".wav", Joined = Spoken & ".joined.wav"
                 Try
                     Run(Arguments.Concat({"-w", Spoken, "--", Text}))
                     If Queued <> Generation Then Return
                     Dim Format = {"-r", WaveFormat.SamplesPerSecond.ToString, "-b", CInt(WaveFormat.BitsPerSample).ToString, "-c", CInt(WaveFormat.Channel).ToString}
+                    Run({"-R", Spoken}.Concat(Format).Concat({Converted}), "sox")
+                    ' sox joins only files of one rate, so the new speech is converted before it is appended.
                     If File.Exists(WavePath) Then
-                        Run({"-R", WavePath, Spoken}.Concat(Format).Concat({Converted}), "sox")
-                    Else
-                        Run({"-R", Spoken}.Concat(Format).Concat({Converted}), "sox")
+                        Run({"-R", WavePath, Converted, Joined}, "sox")
+                        File.Copy(Joined, Converted, True)
                     End If
                     File.Copy(Converted, WavePath, True)
                 Finally
                     File.Delete(Spoken)
                     File.Delete(Converted)
+                    File.Delete(Joined)
                 End Try
             End SyncLock
         End Sub
